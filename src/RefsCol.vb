@@ -474,7 +474,7 @@ Public Class RefsCol
 
         Public WithEvents WrkBook As Excel.Workbook
 
-        Private Sub WrkBook_BeforeClose(ByRef Cancel As Boolean)
+        Private Sub WrkBook_BeforeClose(ByRef Cancel As Boolean) Handles WrkBook.BeforeClose
             WrkBook = Nothing
         End Sub
 
@@ -484,7 +484,7 @@ Public Class RefsCol
         ''' shows whether a save really happened; a cancelled Save As dialog leaves it False and the
         ''' stored file path unchanged.
         ''' </summary>
-        Private Sub WrkBook_BeforeSave(ByVal SaveAsUI As Boolean, ByRef Cancel As Boolean)
+        Private Sub WrkBook_BeforeSave(ByVal SaveAsUI As Boolean, ByRef Cancel As Boolean) Handles WrkBook.BeforeSave
             Cancel = True
             WrkBook.Application.EnableEvents = False
             WrkBook.Saved = False
@@ -516,7 +516,7 @@ Public Class RefsCol
         End Sub
 
         Public Function SelectWorkSheet() As Boolean
-            If IsXML OrElse IsCSV Then Return True
+            If IsCSV Then Return True
             Dim Result As Boolean = False
             Dim App As Excel.Application = Nothing
             Dim Wb As Excel.Workbook = Nothing

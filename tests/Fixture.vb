@@ -20,6 +20,12 @@ Public Module Fixture
         Return Folder & Name
     End Function
 
+    ''' <summary>A copy, in the shared folder, of a file from tests/data.</summary>
+    Public Function Data(ByVal Name As String) As String
+        File.Copy(Path.Combine(OutputFolder, "data", Name), Folder & Name, True)
+        Return Folder & Name
+    End Function
+
     ''' <summary>A payroll store on a new file.</summary>
     Public Function NewStore() As VELROLIXPayrollData.DataConnection
         Return New VELROLIXPayrollData.DataConnection(Folder & Guid.NewGuid().ToString("N") & ".xml")
