@@ -3,10 +3,6 @@ Imports System.IO
 ''' <summary>RefsCol as the program joins it, on workbooks through the Excel stand-in.</summary>
 Public Class ExcelTests
 
-    Private Shared Function Validate(ByVal Refs As RefsCol, ByVal ParamArray Answers() As Action(Of Form)) As List(Of String)
-        Return Modal.Run(Sub() Refs.Validate(New ProgressBar, New Label), Answers)
-    End Function
-
     <Fact>
     Public Sub NewDocSavesTheTemplateUnderTheNextDatedName()
         Dim Fldr As String = Directory.CreateDirectory(Folder & "new").FullName

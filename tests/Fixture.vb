@@ -48,4 +48,9 @@ Public Module Fixture
     Public Function NewRefsCol(ByVal Store As VELROLIXPayrollData.DataConnection) As RefsCol
         Return New RefsCol(OutputFolder, Folder & "user.xml", New VELROLIXAdvancedSettings.AdvSettings, Folder, Store, OutputFolder, "PRBASIC1")
     End Function
+
+    ''' <summary>RefsCol.Validate with the windows it opens answered in turn.</summary>
+    Public Function Validate(ByVal Refs As RefsCol, ByVal ParamArray Answers() As Action(Of Form)) As List(Of String)
+        Return Modal.Run(Sub() Refs.Validate(New ProgressBar, New Label), Answers)
+    End Function
 End Module

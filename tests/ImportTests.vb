@@ -87,7 +87,8 @@ Public Class ImportTests
         If TaxYrEnd < Today Then TaxYrEnd = TaxYrEnd.AddYears(1)
         Assert.Equal({"Alpha", "123", "AB456", "Employer", "Mr", "John", "Smith", "1 High St", "AB1 2CD", "yes", "2020-05-31", "No", TaxYrEnd.ToString("yyyy-MM-dd"), "", "15000.00", ""},
                      {P.payrollName, P.HMRCOfficeNo, P.HMRCOfficeRef, P.senderType, P.ContactTtl, P.ContactFore1, P.ContactSur, P.empAddress1, P.empPostcode, P.Ceased, P.DateCeased, P.EAClaimed, P.CurrTaxYrEndDate, P.ALNotReq, P.ALConCompLevyAll, P.SmallEmpStatRecRate})
-        Assert.False(String.IsNullOrEmpty(P.SenderID) OrElse P.SenderID.Contains("S1") OrElse P.SenderPassword.Contains("P1"))
+        Assert.DoesNotContain(P.SenderID, {"", "S1"})
+        Assert.DoesNotContain(P.SenderPassword, {"", "P1"})
 
         ' The tax year end is set on new payrolls only.
         P.CurrTaxYrEndDate = "2000-04-05"
