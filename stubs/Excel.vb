@@ -284,10 +284,11 @@ Namespace Microsoft.Office.Interop.Excel
     End Class
 
     Public Class Worksheet
-        Public Property Name As String
+        Public ReadOnly Property Name As String
         Friend Book As Workbook
         Private ReadOnly Values As New Dictionary(Of String, Object)
-        Private ReadOnly Formats As New Dictionary(Of Integer, String)
+        ''' <summary>The number formats given to columns.</summary>
+        Friend ReadOnly Formats As New Dictionary(Of Integer, String)
         Private LastRow As Integer = 1
         Private LastCol As Integer = 1
 
@@ -318,17 +319,6 @@ Namespace Microsoft.Office.Interop.Excel
             End If
             Return V.ToString()
         End Function
-
-        Friend Property ColumnFormat(ByVal Col As Integer) As String
-            Get
-                Dim F As String = Nothing
-                If Not Formats.TryGetValue(Col, F) Then F = "General"
-                Return F
-            End Get
-            Set(ByVal value As String)
-                Formats(Col) = value
-            End Set
-        End Property
 
         Public Sub [Select]()
             Activate()
@@ -415,14 +405,11 @@ Namespace Microsoft.Office.Interop.Excel
             End Get
         End Property
 
-        ''' <summary>The number format of the block's columns.</summary>
-        Public Property NumberFormat As String
-            Get
-                Return Sheet.ColumnFormat(Col1)
-            End Get
+        ''' <summary>Gives the block's columns a number format.</summary>
+        Public WriteOnly Property NumberFormat As String
             Set(ByVal value As String)
                 For C As Integer = Col1 To Col2
-                    Sheet.ColumnFormat(C) = value
+                    Sheet.Formats(C) = value
                 Next
             End Set
         End Property
