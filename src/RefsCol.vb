@@ -158,6 +158,8 @@ Public Class RefsCol
             NewRef.File = newName
             AddRef(K, NewRef)
         Catch ex As Exception
+            ' A failed SaveAs must not leave Excel's events off.
+            If EApp IsNot Nothing Then EApp.EnableEvents = True
             MsgBox(ex.Message, MsgBoxStyle.Exclamation, "   Issue Opening Document")
         End Try
     End Sub

@@ -96,11 +96,11 @@ Module Validation
 
     Public Function ValidString(ByRef S As String, ByRef Min As Integer, ByRef Max As Integer, ByRef P As String) As Boolean
 
-        ' An empty string passes only when Min is zero or less. The Max check runs before the
-        ' pattern, so an over-long value fails whatever P is.
+        ' An empty string passes only when Min is zero or less. The Min and Max checks run before
+        ' the pattern, so a too-short or over-long value fails whatever P is.
         If Min <= 0 And S = "" Then
             ValidString = True
-        ElseIf Len(S) > Max Then
+        ElseIf Len(S) < Min Or Len(S) > Max Then
             ValidString = False
         ElseIf P <> "" Then
             If System.Text.RegularExpressions.Regex.IsMatch(S & "", P) Then

@@ -15,7 +15,8 @@ Public Class cPRImport
     Inherits _IImport
 #Region " structs"
     ''' <summary>
-    ''' One imported row, held as text as read, except MatchToID, which GetMatches sets.
+    ''' One imported row, held as text as read, except MatchToID, which GetMatches sets, and
+    ''' SrcRow, the row's index among all data rows read, skipped rows included.
     ''' </summary>
     Public Structure prRows
         Dim PayrollName As String
@@ -45,6 +46,7 @@ Public Class cPRImport
         Dim AppLevyRepReq As String
         Dim AppLevyConCompAll As String
         Dim SmllEmpRecRate As String
+        Dim SrcRow As Integer
     End Structure
 #End Region
 #Region " variables"
@@ -237,6 +239,7 @@ Public Class cPRImport
                 NR += 1
                 NCols = tfp.ReadFields()
             Loop
+            tfp.Close()
             IncPBMax(NR * 2 - 1)
         Catch ex As Exception
             Throw New Exception(ex.Message, ex)
@@ -286,6 +289,7 @@ Public Class cPRImport
                 NR += 1
                 TCols = tfp.ReadFields()
             Loop
+            tfp.Close()
             IncPBMax(NR * 2 - 1)
         Catch ex As Exception
             Throw New Exception(ex.Message, ex)
@@ -448,6 +452,7 @@ Public Class cPRImport
 
         RC = 0
         EC = 0
+        Dim SrcRow As Integer = 0
         Lbl.Text = "Loading: Payroll Details"
         Lbl.Refresh()
         Do While tfp.EndOfData = False
@@ -457,6 +462,7 @@ Public Class cPRImport
             NCols = tfp.ReadFields()
             If ValidRow(NCols) = True Then
                 xR = GetRow(NCols, CSV)   'Get row
+                xR.SrcRow = SrcRow
                 Lbl.Refresh()
                 Lbl.Text = "Loading: Payroll Details - " & (RC + 1)
                 Lbl.Refresh()
@@ -470,6 +476,7 @@ Public Class cPRImport
                 ' its maximum.
                 IncPB(2)
             End If
+            SrcRow += 1
             Lbl.Refresh()
         Loop
         tfp.Close()
@@ -510,11 +517,11 @@ Hell:
         Dim old As Cursor = Cursor.Current
         Cursor.Current = Cursors.WaitCursor
         For xC = 0 To RC - 1
-            ' The reported row is the index plus 2 when the file has a header line, plus 1 without
-            ' one. For example, the third kept record (xC = 2) shows as row 4 with headers. Only
-            ' kept rows are counted in xC.
-            Validate(R(xC), xC + VELROLIXDataClasses.GlobalProcs.IIf(IsXML, 1, 2), E, EC, SendlstT, IDDict)
-            Lbl.Text = "Validation: Import Payroll Details: Record - " & RC
+            ' The reported row is the row's index among the data rows read, skipped rows included,
+            ' plus 2 when the file has a header line, plus 1 without one. For example, the third
+            ' data row (SrcRow = 2) shows as row 4 with headers.
+            Validate(R(xC), R(xC).SrcRow + VELROLIXDataClasses.GlobalProcs.IIf(IsXML, 1, 2), E, EC, SendlstT, IDDict)
+            Lbl.Text = "Validation: Import Payroll Details: Record - " & (xC + 1)
             Lbl.Refresh()
             IncPB()
             Lbl.Refresh()
@@ -1049,7 +1056,7 @@ Hell:
         ' With no recognised byte-order mark, the system default code page is used.
         Dim rtn = System.Text.Encoding.Default
 
-        Dim stream As New IO.FileStream(srcFile, FileMode.Open)
+        Dim stream As New IO.FileStream(srcFile, FileMode.Open, FileAccess.Read)
         Dim file_bytes(5) As Byte
         stream.Read(file_bytes, 0, 5)
         stream.Close()
@@ -1060,12 +1067,12 @@ Hell:
 
         ElseIf file_bytes(0) = &HFE And file_bytes(1) = &HFF Then
             ' UTF-16, big-endian.
-            rtn = System.Text.Encoding.Unicode
+            rtn = System.Text.Encoding.BigEndianUnicode
 
         ElseIf file_bytes(0) = &H0 And file_bytes(1) = &H0 And _
             file_bytes(2) = &HFE And file_bytes(3) = &HFF Then
             ' UTF-32, big-endian.
-            rtn = System.Text.Encoding.UTF32
+            rtn = New System.Text.UTF32Encoding(True, True)
 
         ElseIf file_bytes(0) = &H2B And file_bytes(1) = &H2F And _
             file_bytes(2) = &H76 Then

@@ -1,3 +1,4 @@
+Imports System.IO
 Imports VELROLIXDataClasses
 
 ''' <summary>cPRImport as RefsCol joins it: reading CSV files, the validation rules and the import.</summary>
@@ -6,7 +7,12 @@ Public Class ImportTests
     <Fact>
     Public Sub CsvWithHeadersKeepsIncludedRowsReadByHeader()
         Dim Imp As cPRImport = NewImporter("PRBASIC1", NewStore())
-        Assert.True(Imp.ProcessSheet(WriteFile("headers.csv", PayrollsCsv), True))
+        Dim F As String = WriteFile("headers.csv", PayrollsCsv)
+        ' Another program may hold the file open for reading, and the file is let go once read.
+        Using Reader As New FileStream(F, FileMode.Open, FileAccess.Read, FileShare.Read)
+            Assert.True(Imp.ProcessSheet(F, True))
+        End Using
+        File.Open(F, FileMode.Open, FileAccess.ReadWrite, FileShare.None).Close()
         Assert.Equal(2, Imp.RC)
         Assert.Equal({"123/AB456/Alpha", "125/EF012/Gamma"}, Imp.Rows.Select(Function(R) R.HMRCOfficeNo & "/" & R.HMRCOfficeRef & "/" & R.PayrollName))
         Assert.Equal("Employer", Imp.Rows(0).senderType)
@@ -18,7 +24,9 @@ Public Class ImportTests
         Dim Imp As cPRImport = NewImporter("PRBASIC1", NewStore(), IncHdrs:=False)
         Imp.CSV_DateForm = "mm/dd/yyyy"
         Dim Line As String = "Alpha,Office,123,AB456,123PA00012345,,,E3000000A,Agent,S1,P1,Mr,John,,Smith,0123,Acme,1 High St,,,,AB1 2CD,Y,05/31/2020,Y,100,N"
-        Assert.True(Imp.ProcessSheet(WriteFile("noheaders.csv", Line & vbLf), True))
+        Dim F As String = WriteFile("noheaders.csv", Line & vbLf)
+        Assert.True(Imp.ProcessSheet(F, True))
+        File.Open(F, FileMode.Open, FileAccess.ReadWrite, FileShare.None).Close()
         Assert.Equal(1, Imp.RC)
         Assert.Equal("AB1 2CD", Imp.Rows(0).empPostcode)
         Assert.Equal("100", Imp.Rows(0).AppLevyConCompAll)
@@ -40,7 +48,7 @@ Public Class ImportTests
             .ContactTtl = "Mr.", .ContactFore1 = "J0hn", .ContactFore2 = "J2", .ContactSur = "", .contactTelNo = "abc",
             .SchemeCeased = "maybe", .DataSchemeCeased = "31/31/2020", .AppLevyRepReq = "x", .AppLevyConCompAll = "123456789", .SmllEmpRecRate = "x"}
         ' A stored payroll may leave its name and accounts office reference blank.
-        Dim Stored As New cPRImport.prRows With {.HMRCOfficeNo = "321", .HMRCOfficeRef = "XY1", .senderType = "acting in capacity",
+        Dim Stored As New cPRImport.prRows With {.SrcRow = 1, .HMRCOfficeNo = "321", .HMRCOfficeRef = "XY1", .senderType = "acting in capacity",
             .SenderID = "S", .SenderPassword = "P", .ContactSur = "Sm!th"}
         Dim Rows() As cPRImport.prRows = {Bad, Stored}
         Dim Common() As String = {"2:12/A/B Missing Payroll Name.", "2:12/A/B Invalid HMRC Office Number.", "2:12/A/B Invalid PAYE reference.",
