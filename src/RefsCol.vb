@@ -90,7 +90,7 @@ Public Class RefsCol
     ''' </summary>
     Public Sub GetExcelObj(Optional ByVal Vis As Boolean = True)
         If EApp Is Nothing Then
-            EApp = CType(New Excel.Application, Excel.Application)
+            EApp = New Excel.Application
             If Vis Then EApp.Visible = True
         Else
             Try
@@ -113,14 +113,10 @@ Public Class RefsCol
     Private Function GetNewFilename(ByVal Typ As String) As String
         ' An empty template folder setting falls back to PayrollsFolder.
         Dim Fl As String = Misc.TemplateFldr(UserSettingsFile)
-        Dim typJ As String
         If Fl = "" Then
             Fl = PayrollsFolder
-            typJ = Typ
-        Else
-            typJ = Typ
         End If
-        Return NextSSFileNameInSpecFldr(typJ, Fl)
+        Return NextSSFileNameInSpecFldr(Typ, Fl)
 
     End Function
 
@@ -308,8 +304,7 @@ Public Class RefsCol
                 Next
                 R = Nothing
                 If S.ShowDialog = DialogResult.OK AndAlso S.Key <> "" Then
-                    Dim K As String = S.Key
-                    R = Refs.Item(K)
+                    R = Refs.Item(S.Key)
                 End If
         End Select
 
@@ -337,18 +332,17 @@ Public Class RefsCol
     End Property
 
     Public Function ImportData(ByVal ASP As Long) As Boolean
-        Dim Fl As Ref = SelectFile(False)
-        If Fl Is Nothing Then Return False
+        Dim thisRef As Ref = SelectFile(False)
+        If thisRef Is Nothing Then Return False
         ' Only a Validated document is imported, using the importer built during validation.
-        Select Case Fl.Status
+        Select Case thisRef.Status
             Case Ref.DocStatus.Submitted
                 MsgBox("The selected document has already been submitted", MsgBoxStyle.Information, "Submit Data")
             Case Ref.DocStatus.Validated
-                Dim r As Boolean = False
-                r = Fl.PRImporter.ImportData()
+                Dim r As Boolean = thisRef.PRImporter.ImportData()
                 ' On success the entry is removed rather than marked Submitted, so it cannot be
                 ' picked again.
-                If r Then Refs.Remove(Fl.Key)
+                If r Then Refs.Remove(thisRef.Key)
                 Return r
             Case Else
                 MsgBox("The selected document has not yet been validated", MsgBoxStyle.Information, "Submit Data")
@@ -364,62 +358,58 @@ Public Class RefsCol
         ' with "\". FN is passed back holding the bare file name without the folder.
         If Dir(F & FN & ".xls") = "" Then
             FN = FN & ".xls"
-            Dim Tf As String = F & FN
-            Return Tf
+            Return F & FN
         End If
-        Dim Fj As String = ""
-        Dim FN2 As String
+        Dim Match As String = ""
+        Dim Suffix As String
         Dim i As Integer
-        Dim newFirst As Integer = 0
-        Fj = Dir(F & FN & "-*.xls")
-        Do While Fj <> ""
-            i = InStrRev(Fj, "-")
-            FN2 = Mid(Fj, i + 1)
-            FN2 = Left(FN2, Len(FN2) - 4)
-            If Val(FN2) > newFirst Then newFirst = Val(FN2)
-            Fj = Dir()
+        Dim Highest As Integer = 0
+        Match = Dir(F & FN & "-*.xls")
+        Do While Match <> ""
+            i = InStrRev(Match, "-")
+            Suffix = Mid(Match, i + 1)
+            Suffix = Left(Suffix, Len(Suffix) - 4)
+            If Val(Suffix) > Highest Then Highest = Val(Suffix)
+            Match = Dir()
         Loop
-        FN = FN & "-" & Format(newFirst + 1, "000") & ".xls"
-        Dim Tf2 As String = F & FN
-        Return Tf2
+        FN = FN & "-" & Format(Highest + 1, "000") & ".xls"
+        Return F & FN
 
     End Function
 
     Public Function NextSSFileNameInSpecFldr(ByVal Typ As String, ByVal Fld As String) As String
-        Dim Fj As String = ""
-        Dim FN2 As String
+        Dim Match As String = ""
+        Dim Suffix As String
         Dim i As Integer
-        Dim newFirst As Integer = 0
+        Dim Highest As Integer = 0
         Dim FN As String = Typ & "-" & Format(Today(), "yyyyMMdd")
-        Dim Fx As String = Fld
-        If Not Fx.EndsWith("\") Then
-            Fx += "\"
+        Dim Folder As String = Fld
+        If Not Folder.EndsWith("\") Then
+            Folder += "\"
         End If
         ' The plain dated name is used only while no file of that name exists in the folder.
-        If Dir(Fx & FN & ".xls") = "" Then
+        If Dir(Folder & FN & ".xls") = "" Then
             FN = FN & ".xls"
-            Dim Tf As String = Fx & FN
-            Return Tf
+            Return Folder & FN
         End If
 
-        newFirst = 0
+        Highest = 0
         ' The loop depends on Dir() continuing this same search, so no other Dir call may run
         ' between here and the end of the loop. Each match's suffix is the text after the last "-"
         ' minus the four-character ".xls"; a non-numeric suffix counts as 0.
-        Fj = Dir(Fx & FN & "-*.xls")
-        Do While Fj <> ""
-            i = InStrRev(Fj, "-")
-            FN2 = Mid(Fj, i + 1)
-            FN2 = Left(FN2, Len(FN2) - 4)
-            If Val(FN2) > newFirst Then newFirst = Val(FN2)
-            Fj = Dir()
+        Match = Dir(Folder & FN & "-*.xls")
+        Do While Match <> ""
+            i = InStrRev(Match, "-")
+            Suffix = Mid(Match, i + 1)
+            Suffix = Left(Suffix, Len(Suffix) - 4)
+            If Val(Suffix) > Highest Then Highest = Val(Suffix)
+            Match = Dir()
         Loop
         ' The next number is one above the highest found, padded to three digits. If
         ' PAYROLL-yyyyMMdd.xls exists along with -001 and -003, the result is -004; if only the
         ' plain name exists, it is -001. Gaps are not refilled.
-        FN = FN & "-" & Format(newFirst + 1, "000") & ".xls"
-        Dim Tf2 As String = Fx & FN
-        Return Tf2
+        FN = FN & "-" & Format(Highest + 1, "000") & ".xls"
+        Return Folder & FN
 
     End Function
 
@@ -538,9 +528,9 @@ Public Class RefsCol
                 ' closed it, makes this open the file in a separate hidden Excel instance, which
                 ' is closed again before returning.
                 If NeedsClosing Then
-                    App = CType(New Excel.Application, Excel.Application)
+                    App = New Excel.Application
                     App.Visible = False
-                    Wb = CType(App.Workbooks.Open(File), Excel.Workbook)
+                    Wb = App.Workbooks.Open(File)
                 Else
                     Wb = WrkBook
                 End If
