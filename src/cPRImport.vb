@@ -364,15 +364,15 @@ Public Class cPRImport
 
         If IsOK = True Then
             'Extract data 
-            Dim TkFrm As String = vbTab
+            Dim Delim As String = vbTab
             Dim IH As Boolean = True
             If IsCSV = True Then
-                TkFrm = CSV_Delimeter
+                Delim = CSV_Delimeter
                 IH = CSV_IncHdrs
             End If
             ' Rows are re-read from the text file; a spreadsheet is read through the tab-delimited
             ' copy made by LoadSSColsHdr.
-            GetData(NewSShtNm, Rw, RC, Exc, EC, NR, TkFrm, IH, IsCSV)
+            GetData(NewSShtNm, Rw, RC, Exc, EC, NR, Delim, IH, IsCSV)
             IncPB()
 
             'Validate extracted data
@@ -440,7 +440,6 @@ Public Class cPRImport
         Dim Enc As System.Text.Encoding = GetFileEncoding(N)
 
         Dim tfp As New TextFieldParser(N, Enc)
-        Dim NoR As Integer = NR
         Dim xR As prRows
         tfp.TextFieldType = FieldType.Delimited
         tfp.SetDelimiters(Del)
@@ -456,9 +455,7 @@ Public Class cPRImport
         Lbl.Text = "Loading: Payroll Details"
         Lbl.Refresh()
         Do While tfp.EndOfData = False
-            Dim LineNo As Integer
             Lbl.Refresh()
-            LineNo = tfp.LineNumber
             NCols = tfp.ReadFields()
             If ValidRow(NCols) = True Then
                 xR = GetRow(NCols, CSV)   'Get row
@@ -538,7 +535,6 @@ Hell:
     'Extracts a row from the spreadsheet
     Private Function GetRow(Flds() As String, CSV As Boolean) As prRows
         Dim xrow As New prRows
-        Dim RW As prRows
         xrow.PayrollName = GetCellData(Flds, "PayrollName")
         xrow.HMRCOfficeName = GetCellData(Flds, "HMRCOfficeName")
         ' Reference fields are upper-cased so they meet the upper-case patterns in Validate and
@@ -573,9 +569,8 @@ Hell:
             xrow.AppLevyConCompAll = GetCellData(Flds, "AppLevyConCompAll")
             xrow.SmllEmpRecRate = GetCellData(Flds, "SmllEmpRecRate")
         End If
-        RW = xrow
 
-        Return RW
+        Return xrow
     End Function
 
     'Returns data from cell
@@ -893,7 +888,7 @@ Hell:
                 IncPBMax(RC)
                 For xR As Integer = 0 To RC - 1
                     'initialise the variables
-                    Dim PR As Payroll = DataCon.GetPayroll(Val(Rows(xR).MatchToID), con)
+                    Dim PR As Payroll = DataCon.GetPayroll(Rows(xR).MatchToID, con)
 
                     ' A blank cell leaves the stored value unchanged.
                     If Trim(Rows(xR).PayrollName) <> "" Then PR.payrollName = Rows(xR).PayrollName
