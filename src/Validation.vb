@@ -3,7 +3,7 @@ Module Validation
     Public Function ValidUTR(S As String, Typ As String, ByRef Msg As String) As Boolean
 
         Dim Tot As Integer, I As Integer
-        Dim N As Integer, CD As Integer, R As Integer
+        Dim CD As Integer, R As Integer
         Dim Wts() As Integer
 
         ValidUTR = True
@@ -34,7 +34,6 @@ Module Validation
                     Tot = Tot + (Val(S.Substring(I, 1)) * Wts(I))
                 Next I
 
-                N = Tot \ 11
                 R = Tot Mod 11
                 CD = 11 - R
                 If CD > 9 Then CD = CD - 9
@@ -57,7 +56,7 @@ Module Validation
     Public Function ValidECON2(xp As String, ByRef S As String, ByRef Msg As String) As Boolean
 
         Dim Tot As Long, Str As String
-        Dim N As Long, R As Integer
+        Dim N As Long
         Dim Wt As Long
 
         ValidECON2 = False
@@ -80,9 +79,8 @@ Module Validation
                 Next N
                 Tot += 37
                 Tot = Tot Mod 19
-                R = Tot
                 Str = "ABCDEFHJKLMNPQRTWXY"
-                If Mid(S, 9, 1) <> Mid(Str, R + 1, 1) Then
+                If Mid(S, 9, 1) <> Mid(Str, Tot + 1, 1) Then
                     Msg = "Invalid ECON."
                     ValidECON2 = False
                 End If
